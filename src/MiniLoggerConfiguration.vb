@@ -54,12 +54,12 @@ Public Class MiniLoggerConfiguration
 
     Private Sub checkData()
         Try
-            Dim fi As New FileInfo(dataPath & "MiniLogger_data.mdb")
+            Dim fi As New FileInfo(dataPath & "MiniLogger_Data.mdb")
 
             If Not fi.Exists Then
                 ' The template is copied only when no database exists, so saved points are never
                 ' overwritten.
-                My.Computer.FileSystem.CopyFile(appPath & "\Data\MiniLogger_Data.mdb", dataPath & "MiniLogger_data.mdb", False)
+                My.Computer.FileSystem.CopyFile(appPath & "\Data\MiniLogger_Data.mdb", dataPath & "MiniLogger_Data.mdb", False)
             End If
 
         Catch ex As Exception
