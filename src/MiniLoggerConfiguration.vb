@@ -25,7 +25,7 @@ Public Class MiniLoggerConfiguration
 
         checkData()
 
-        L_info.Text = "Version " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.MajorRevision & "." & My.Application.Info.Version.MinorRevision
+        L_info.Text = "Version " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Build & "." & My.Application.Info.Version.MinorRevision
 
         ' This fires C_lang_SelectedIndexChanged, but the language equals the saved one, so
         ' nothing is applied there. That is why the next block calls setLang itself.
@@ -127,15 +127,18 @@ Public Class MiniLoggerConfiguration
             If Tree_zon.Nodes.Count < maxObjects Then
                 id = Tree_zon.Nodes.Count + 1
 
-                ' With 3 nodes the new name is "New zone 4"; the same count is used for the tree
-                ' text.
-                config = New String() {"New zone " & Tree_zon.Nodes.Count + 1, "", "", ""}
+                ' With 3 nodes the new name is "New zone 4", or the next number that no node's name
+                ' uses yet; the same name is used for the tree text.
+                Do While Tree_zon.Nodes.Cast(Of TreeNode)().Any(Function(node) node.Text = "New zone " & id)
+                    id += 1
+                Loop
+                config = New String() {"New zone " & id, "", "", ""}
 
                 ' The row is inserted first, so if it fails the list and tree stay unchanged.
                 sql.addRow("INSERT INTO loggerObject (valName, valAddress, valDPT, valUnit) VALUES ('" & sqlText(config(0)) & "', '" & sqlText(config(1)) & "', '" & sqlText(config(2)) & "', '" & sqlText(config(3)) & "')")
                 loggers.Add(config)
 
-                Tree_zon.Nodes.Add("New zone " & Tree_zon.Nodes.Count + 1)
+                Tree_zon.Nodes.Add(config(0))
 
             Else
                 MsgBox("Number of objects is restricted to " & maxObjects)
@@ -153,8 +156,7 @@ Public Class MiniLoggerConfiguration
             res = MsgBox("Do you want to delete zone '" & Tree_zon.SelectedNode.Text & "'?" & vbCrLf & "This can not be undone.", MsgBoxStyle.YesNo, "Confirm delete")
 
             If res = Windows.Forms.DialogResult.Yes Then
-                ' Rows are matched by name only, so every row with this name is removed.
-                sql.deleteRow("DELETE FROM loggerObject WHERE valName = '" & sqlText(Tree_zon.Nodes(view_ID).Text) & "'")
+                sql.deleteRow("DELETE FROM loggerObject" & sqlWhere(loggers(view_ID)))
 
                 loggers.RemoveAt(Tree_zon.SelectedNode.Index)
                 Tree_zon.Nodes.Remove(Tree_zon.SelectedNode)
@@ -171,9 +173,9 @@ Public Class MiniLoggerConfiguration
         Try
             config = New String() {P_0.Text, P_1.Text, P_2a.SelectedItem & "." & P_2b.SelectedItem, P_3.Text}
 
-            ' The row is matched on the name still shown in the tree, so this must run before the
-            ' node is renamed below. Every row with that name is changed.
-            sql.updateRow("UPDATE loggerObject SET valName = '" & sqlText(config(0)) & "', valAddress = '" & sqlText(config(1)) & "', valDPT = '" & sqlText(config(2)) & "', valUnit = '" & sqlText(config(3)) & "' WHERE valName = '" & sqlText(Tree_zon.Nodes(view_ID).Text) & "'")
+            ' The row is matched on the values still kept in loggers, so this must run before they
+            ' are replaced below.
+            sql.updateRow("UPDATE loggerObject SET valName = '" & sqlText(config(0)) & "', valAddress = '" & sqlText(config(1)) & "', valDPT = '" & sqlText(config(2)) & "', valUnit = '" & sqlText(config(3)) & "'" & sqlWhere(loggers(view_ID)))
             loggers(view_ID) = config
 
             Tree_zon.Nodes(view_ID).Text = P_0.Text
@@ -273,6 +275,12 @@ Public Class MiniLoggerConfiguration
         If value Is Nothing Then Return value
         ' Doubles single quotes, so "O'Neil" becomes "O''Neil" inside the SQL literal.
         Return value.Replace("'", "''")
+    End Function
+
+    ' Matches a point's row on all four of its stored values, so that a point whose name another
+    ' point shares is told apart by the rest.
+    Private Function sqlWhere(ByVal config() As String) As String
+        Return " WHERE valName = '" & sqlText(config(0)) & "' AND valAddress = '" & sqlText(config(1)) & "' AND valDPT = '" & sqlText(config(2)) & "' AND valUnit = '" & sqlText(config(3)) & "'"
     End Function
 
 #End Region

@@ -132,6 +132,11 @@ Public Class JobTests
 
         Assert.Equal({"New zone 1", "O'Neil's room"}, TreeNames())
         Assert.Equal({"New zone 1|||", "O'Neil's room|1/1/7|5.001|%"}, Rows())
+
+        ' A name that two points share changes only the saved point's row.
+        Save(0, "O'Neil's room", "1/1/8", "1", "001", "")
+        Save(1, "O'Neil's room", "1/1/9", "5", "001", "%")
+        Assert.Equal({"O'Neil's room|1/1/8|1.001|", "O'Neil's room|1/1/9|5.001|%"}, Rows())
     End Sub
 
     <Fact>
@@ -153,6 +158,15 @@ Public Class JobTests
         Assert.StartsWith("Do you want to delete zone 'New zone 1'?", messages(2))
         Assert.Equal({"New zone 2"}, TreeNames())
         Assert.Equal({"New zone 2|||"}, Rows())
+
+        ' A new point takes a name that no point has, and a shared name deletes only the chosen row.
+        form.B_new.PerformClick()
+        Assert.Equal({"New zone 2", "New zone 3"}, TreeNames())
+        Save(1, "New zone 2", "1/1/1", "1", "001", "")
+        form.Tree_zon.SelectedNode = form.Tree_zon.Nodes(0)
+        form.B_delete.PerformClick()
+        Assert.Equal({"New zone 2"}, TreeNames())
+        Assert.Equal({"New zone 2|1/1/1|1.001|"}, Rows())
     End Sub
 
     <Fact>
