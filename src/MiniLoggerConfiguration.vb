@@ -36,7 +36,7 @@ Public Class MiniLoggerConfiguration
 
             If My.Settings.CurrentLang <> "English" Then setLang(My.Settings.CurrentLang)
             openSQL()
-            readPlayers()
+            readLoggers()
 
             ' Must be created before P_2a gets a selection, because its change handler uses dpt.
             dpt = New DPT_info.DPT_info.DPT_conversion
@@ -81,7 +81,7 @@ Public Class MiniLoggerConfiguration
         End Try
     End Sub
 
-    Private Sub readPlayers()
+    Private Sub readLoggers()
         Dim res As ArrayList
         Dim config As String = ""
 
@@ -89,7 +89,7 @@ Public Class MiniLoggerConfiguration
             res = sql.getTable("SELECT valName, valAddress, valDPT, valUnit FROM loggerObject")
 
             For i As Integer = 0 To res.Count - 1
-                addPlayer(res(i))
+                addLogger(res(i))
             Next
 
         Catch ex As Exception
@@ -97,7 +97,7 @@ Public Class MiniLoggerConfiguration
         End Try
     End Sub
 
-    Private Sub addPlayer(ByVal config() As String)
+    Private Sub addLogger(ByVal config() As String)
         Try
             loggers.Add(config)
             Me.Tree_zon.Nodes.Add(config(0))
@@ -112,7 +112,7 @@ Public Class MiniLoggerConfiguration
             ' Tree_zon.Nodes. Every add or remove has to change both.
             view_ID = Tree_zon.SelectedNode.Index
 
-            setPlayer(loggers(view_ID))
+            setLogger(loggers(view_ID))
             GB_para.Enabled = True
 
         Catch ex As Exception
@@ -212,7 +212,7 @@ Public Class MiniLoggerConfiguration
 
 #Region "Subs"
 
-    Private Sub setPlayer(ByVal config() As String)
+    Private Sub setLogger(ByVal config() As String)
 
         P_0.Text = config(0)
         P_1.Text = config(1)
