@@ -221,11 +221,11 @@ Public Class MiniLoggerConfiguration
             P_2a.SelectedIndex = 0
             P_2b.SelectedIndex = 0
         Else
-            Dim unit() As String = config(2).Split(".")
+            Dim dptParts() As String = config(2).Split(".")
             ' Setting P_2a fires its SelectedIndexChanged, which refills P_2b, so P_2b can only be
             ' looked up after this line. A stored DPT must have the form "main.sub".
-            P_2a.SelectedIndex = Me.P_2a.Items.IndexOf(unit(0))
-            P_2b.SelectedIndex = Me.P_2b.Items.IndexOf(unit(1))
+            P_2a.SelectedIndex = Me.P_2a.Items.IndexOf(dptParts(0))
+            P_2b.SelectedIndex = Me.P_2b.Items.IndexOf(dptParts(1))
         End If
 
         P_3.Text = config(3)
