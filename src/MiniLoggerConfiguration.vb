@@ -83,7 +83,6 @@ Public Class MiniLoggerConfiguration
 
     Private Sub readLoggers()
         Dim res As ArrayList
-        Dim config As String = ""
 
         Try
             res = sql.getTable("SELECT valName, valAddress, valDPT, valUnit FROM loggerObject")
